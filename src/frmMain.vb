@@ -146,7 +146,7 @@ Public Class frmMain
                 labRecords.Text = m_i32Totals.ToString
 
                 strMsgIDAry = strMsg.Split(","c)
-                strLog = strMsgIDAry(1) & "," & strMsgIDAry(2) & "," & strMsgIDAry(3) & "," & Mid(strMsgIDAry(4), 1, 8)
+                strLog = strMsgIDAry(1) & "," & strMsgIDAry(2) & "," & strMsgIDAry(3) & "," & Mid(strMsgIDAry(4), 1, 10)
                 strMsgIDAry = strMsg.Split("-"c)
                 Try
                     strMachineID = m_colMachineID(strMsgIDAry(1)).ToString
@@ -373,9 +373,9 @@ Public Class frmMain
                 Dim returnData As String = System.Text.Encoding.ASCII.GetString(receiveBytes)
                 Select Case returnData
                     Case "P"
-                        Me.Show()
+                        Me.Invoke(New MethodInvoker(AddressOf Me.Show))
                     Case "H"
-                        Me.Hide()
+                        Me.Invoke(New MethodInvoker(AddressOf Me.Hide))
                     Case "E"
                         m_bClose = True
                         Me.Close()

@@ -1,0 +1,2 @@
+CREATE TABLE Connections (ID INTEGER PRIMARY KEY, Address TEXT);
+CREATE TABLE TimeRecorders (MachNo INTEGER, ConID INTEGER REFERENCES Connections(ID));
