@@ -13,6 +13,7 @@ Public Class frmMain
     Dim m_TcpLients As New Collection
     Dim m_TcpLientsThread As New Collection
     Dim m_MessageQue As New Collection
+    Dim m_objMessageQueLock As New Object
     Dim m_thdWriteMsg As Thread
     Dim m_i32Totals As Integer = 0
     Dim m_colMachineID As New Collection
@@ -80,7 +81,7 @@ Public Class frmMain
         If dsData Is Nothing Then Exit Sub
         If dsData.Tables(0).Rows.Count <= 0 Then Exit Sub
         For i As Integer = 1 To dsData.Tables(0).Rows.Count
-            m_colMachineID.Add(dsData.Tables(0).Rows(i - 1).Item(1).ToString, dsData.Tables(0).Rows(i - 1).Item(0).ToString)
+            If Not m_colMachineID.Contains(dsData.Tables(0).Rows(i - 1).Item(0).ToString) Then m_colMachineID.Add(dsData.Tables(0).Rows(i - 1).Item(1).ToString, dsData.Tables(0).Rows(i - 1).Item(0).ToString)
             uxDeviceIPList.Items.Add(dsData.Tables(0).Rows(i - 1).Item(1).ToString & " - " & dsData.Tables(0).Rows(i - 1).Item(0).ToString)
         Next
     End Sub
@@ -128,8 +129,10 @@ Public Class frmMain
                     Continue Do
                 End If
 
-                strMsg = m_MessageQue.Item(1).ToString
-                m_MessageQue.Remove(1)
+                SyncLock m_objMessageQueLock
+                    strMsg = m_MessageQue.Item(1).ToString
+                    m_MessageQue.Remove(1)
+                End SyncLock
                 If strMsg.Length <= 0 Then Continue Do
                 Dim strMsgAry() As String = strMsg.Split("-"c)
                 If strMsgAry.Length <> 2 Then Continue Do
@@ -138,12 +141,14 @@ Public Class frmMain
                 Dim bAryTemp() As Byte = System.Text.Encoding.Default.GetBytes(strDateAry(0))
 
                 Threading.Thread.Sleep(10)
-                lstMessage.Items.Add(strMsg)
-                If lstMessage.Items.Count > 20 Then
-                    lstMessage.Items.RemoveAt(0)
-                End If
-                m_i32Totals += 1
-                labRecords.Text = m_i32Totals.ToString
+                Me.Invoke(New MethodInvoker(Sub()
+                                                lstMessage.Items.Add(strMsg)
+                                                If lstMessage.Items.Count > 20 Then
+                                                    lstMessage.Items.RemoveAt(0)
+                                                End If
+                                                m_i32Totals += 1
+                                                labRecords.Text = m_i32Totals.ToString
+                                            End Sub))
 
                 strMsgIDAry = strMsg.Split(","c)
                 strLog = strMsgIDAry(1) & "," & strMsgIDAry(2) & "," & strMsgIDAry(3) & "," & Mid(strMsgIDAry(4), 1, 10)
@@ -178,10 +183,13 @@ Public Class frmMain
                 txtWrite2.Dispose()
 
             Catch ex As ArgumentOutOfRangeException
-                m_MessageQue.Clear()
-                m_MessageQue = New Collection
+                SyncLock m_objMessageQueLock
+                    m_MessageQue.Clear()
+                    m_MessageQue = New Collection
+                End SyncLock
+            Catch ex As ThreadAbortException
             Catch ex As Exception
-
+                Me.Invoke(New MethodInvoker(Sub() uxStatusMessage.Text = "Write:" & ex.Message))
             End Try
 
         Loop
@@ -208,7 +216,7 @@ Public Class frmMain
                 m_TcpLientsThread.Add(thdRECClient)
 
                 endPint = CType(ClientSend.Client.RemoteEndPoint, IPEndPoint)
-                thdRECClient.Start()
+                thdRECClient.Start(ClientSend)
                 Threading.Thread.Sleep(200)
             Catch ex As Exception
                 Exit Do
@@ -216,9 +224,9 @@ Public Class frmMain
         Loop
     End Sub
 
-    Private Sub RecieveData()
+    Private Sub RecieveData(ByVal objClient As Object)
 
-        Dim c As TcpClient = CType(m_TcpLients(m_TcpLients.Count), TcpClient)
+        Dim c As TcpClient = CType(objClient, TcpClient)
         Dim bAryTemp(3) As Byte
         Dim bAry(256) As Byte
 
@@ -268,7 +276,9 @@ Public Class frmMain
                 If strOrgMsg.Length <= 0 Or strOrgMsg = "" Then Continue Do
 
                 strMsg = strOrgMsg & "-" & endP1.Address.ToString
-                m_MessageQue.Add(strMsg)
+                SyncLock m_objMessageQueLock
+                    m_MessageQue.Add(strMsg)
+                End SyncLock
 
                 c.Client.Send(bAryTemp)
                 strOrgMsg = ""
@@ -311,7 +321,7 @@ Public Class frmMain
 
     Private Sub frmMain_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
-        If m_bClose = False Then
+        If m_bClose = False And e.CloseReason <> CloseReason.WindowsShutDown Then
             e.Cancel = True
             Me.Hide()
         Else
@@ -378,13 +388,13 @@ Public Class frmMain
                         Me.Invoke(New MethodInvoker(AddressOf Me.Hide))
                     Case "E"
                         m_bClose = True
-                        Me.Close()
+                        Me.Invoke(New MethodInvoker(AddressOf Me.Close))
                     Case "G"
                         If btnGo.Text = "Stop" Then Continue Do
-                        m_vStart()
+                        Me.Invoke(New MethodInvoker(AddressOf m_vStart))
                     Case "S"
                         If btnGo.Text = "Start" Then Continue Do
-                        m_vStop()
+                        Me.Invoke(New MethodInvoker(AddressOf m_vStop))
                 End Select
                 Application.DoEvents()
             Catch ex2 As SocketException
@@ -439,7 +449,9 @@ Public Class frmMain
                 If Strings.Left(strOrgMsg, 1) = Chr(&H2) Then strOrgMsg = Mid(strOrgMsg, 2)
 
                 strOrgMsg = strOrgMsg + "-" + ipEP.Address.ToString
-                m_MessageQue.Add(strOrgMsg)
+                SyncLock m_objMessageQueLock
+                    m_MessageQue.Add(strOrgMsg)
+                End SyncLock
 
                 Dim endPtmp As IPEndPoint = New IPEndPoint(IPAddress.Parse(ipEP.Address.ToString), 1001)
 

@@ -37,7 +37,7 @@ Public Class ServerTests
     End Sub
 
     Private Function m_objRun(ByVal strFile As String, ByVal strArg1 As String, ByVal strArg2 As String, Optional ByVal strPath As String = Nothing) As Process
-        Dim objInfo As New ProcessStartInfo(strFile) With {.UseShellExecute = False}
+        Dim objInfo As New ProcessStartInfo(strFile) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         objInfo.ArgumentList.Add(strArg1)
         If strArg2 IsNot Nothing Then objInfo.ArgumentList.Add(strArg2)
         objInfo.Environment("HOME") = m_strHome
@@ -111,6 +111,25 @@ Public Class ServerTests
         Dim strAryLines() As String = m_strAryWaitLines(m_strLog1)
         Assert.Single(strAryLines)
         Assert.Equal("127000000001,TRU1AH00003003,P,1700000000,2007/03/24", strAryLines(0))
+    End Sub
+
+    ' The window's list and counter are updated on the form's own thread: a burst of records leaves no UI error in the program's output.
+    <Fact>
+    Public Sub BurstOfPunchesIsLoggedWithoutUiErrors()
+        m_vStart()
+        Using u As New UdpClient()
+            For i As Integer = 1 To 600
+                u.Send(m_bAryFrame(Punch), Punch.Length + 2, "127.0.0.1", 2001)
+                Thread.Sleep(2)
+            Next
+        End Using
+        For i As Integer = 1 To 60
+            If m_strAryWaitLines(m_strLog1).Length = 600 Then Exit For
+            Thread.Sleep(500)
+        Next
+        m_objProcess.Kill()
+        Assert.Equal(600, File.ReadAllLines(m_strLog1).Length)
+        Assert.DoesNotContain("Exception", m_objProcess.StandardOutput.ReadToEnd)
     End Sub
 
     <Fact>
