@@ -10,10 +10,10 @@ Public Class frmMain
     Dim m_thdListen As Thread
     Dim m_thdListenUDP As Thread
     Dim m_objUDPServer As New UdpClient(2001)
-    Dim m_TcpLients As New Collection
-    Dim m_TcpLientsThread As New Collection
-    Dim m_MessageQue As New Collection
-    Dim m_objMessageQueLock As New Object
+    Dim m_TcpClients As New Collection
+    Dim m_TcpClientsThread As New Collection
+    Dim m_MessageQueue As New Collection
+    Dim m_objMessageQueueLock As New Object
     Dim m_thdWriteMsg As Thread
     Dim m_i32Totals As Integer = 0
     Dim m_colMachineID As New Collection
@@ -89,23 +89,23 @@ Public Class frmMain
     Private Function m_dsGetDataTable(ByVal strSQL As String, ByVal strCon As String) As DataSet
         Dim dadData As OleDbDataAdapter
 
-        Dim oleConncetion As OleDbConnection
+        Dim oleConnection As OleDbConnection
         Dim constr As String
         Dim dsTemp As New DataSet
         constr = strCon
         Try
-            oleConncetion = New OleDbConnection(constr)
-            dadData = New OleDbDataAdapter(strSQL, oleConncetion)
+            oleConnection = New OleDbConnection(constr)
+            dadData = New OleDbDataAdapter(strSQL, oleConnection)
             dadData.Fill(dsTemp)
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, "Cannot load database")
             dadData = Nothing
-            oleConncetion = Nothing
+            oleConnection = Nothing
             Exit Function
         End Try
         dadData = Nothing
-        oleConncetion.Close()
-        oleConncetion = Nothing
+        oleConnection.Close()
+        oleConnection = Nothing
         Return dsTemp
     End Function
 
@@ -124,14 +124,14 @@ Public Class frmMain
 
             Try
                 Application.DoEvents()
-                If m_MessageQue.Count <= 0 Then
+                If m_MessageQueue.Count <= 0 Then
                     Threading.Thread.Sleep(1000)
                     Continue Do
                 End If
 
-                SyncLock m_objMessageQueLock
-                    strMsg = m_MessageQue.Item(1).ToString
-                    m_MessageQue.Remove(1)
+                SyncLock m_objMessageQueueLock
+                    strMsg = m_MessageQueue.Item(1).ToString
+                    m_MessageQueue.Remove(1)
                 End SyncLock
                 If strMsg.Length <= 0 Then Continue Do
                 Dim strMsgAry() As String = strMsg.Split("-"c)
@@ -183,9 +183,9 @@ Public Class frmMain
                 txtWrite2.Dispose()
 
             Catch ex As ArgumentOutOfRangeException
-                SyncLock m_objMessageQueLock
-                    m_MessageQue.Clear()
-                    m_MessageQue = New Collection
+                SyncLock m_objMessageQueueLock
+                    m_MessageQueue.Clear()
+                    m_MessageQueue = New Collection
                 End SyncLock
             Catch ex As ThreadAbortException
             Catch ex As Exception
@@ -211,9 +211,9 @@ Public Class frmMain
             Try
                 ClientSend = m_objServer.AcceptTcpClient() 'wait here
 
-                thdRECClient = New Threading.Thread(AddressOf Me.RecieveData)
-                m_TcpLients.Add(ClientSend)
-                m_TcpLientsThread.Add(thdRECClient)
+                thdRECClient = New Threading.Thread(AddressOf Me.ReceiveData)
+                m_TcpClients.Add(ClientSend)
+                m_TcpClientsThread.Add(thdRECClient)
 
                 endPint = CType(ClientSend.Client.RemoteEndPoint, IPEndPoint)
                 thdRECClient.Start(ClientSend)
@@ -224,7 +224,7 @@ Public Class frmMain
         Loop
     End Sub
 
-    Private Sub RecieveData(ByVal objClient As Object)
+    Private Sub ReceiveData(ByVal objClient As Object)
 
         Dim c As TcpClient = CType(objClient, TcpClient)
         Dim bAryTemp(3) As Byte
@@ -276,8 +276,8 @@ Public Class frmMain
                 If strOrgMsg.Length <= 0 Or strOrgMsg = "" Then Continue Do
 
                 strMsg = strOrgMsg & "-" & endP1.Address.ToString
-                SyncLock m_objMessageQueLock
-                    m_MessageQue.Add(strMsg)
+                SyncLock m_objMessageQueueLock
+                    m_MessageQueue.Add(strMsg)
                 End SyncLock
 
                 c.Client.Send(bAryTemp)
@@ -307,12 +307,12 @@ Public Class frmMain
             m_objUDPServer.Close()
             m_thdListenUDP.Abort()
 
-            For iConter As Integer = m_TcpLientsThread.Count To 1 Step -1
-                CType(m_TcpLients(iConter), TcpClient).Close()
-                CType(m_TcpLientsThread(iConter), Threading.Thread).Abort()
+            For iCounter As Integer = m_TcpClientsThread.Count To 1 Step -1
+                CType(m_TcpClients(iCounter), TcpClient).Close()
+                CType(m_TcpClientsThread(iCounter), Threading.Thread).Abort()
             Next
-            m_TcpLients.Clear()
-            m_TcpLientsThread.Clear()
+            m_TcpClients.Clear()
+            m_TcpClientsThread.Clear()
 
         Catch ex As Exception
             MsgBox("Stop:" & ex.Message)
@@ -449,8 +449,8 @@ Public Class frmMain
                 If Strings.Left(strOrgMsg, 1) = Chr(&H2) Then strOrgMsg = Mid(strOrgMsg, 2)
 
                 strOrgMsg = strOrgMsg + "-" + ipEP.Address.ToString
-                SyncLock m_objMessageQueLock
-                    m_MessageQue.Add(strOrgMsg)
+                SyncLock m_objMessageQueueLock
+                    m_MessageQueue.Add(strOrgMsg)
                 End SyncLock
 
                 Dim endPtmp As IPEndPoint = New IPEndPoint(IPAddress.Parse(ipEP.Address.ToString), 1001)
