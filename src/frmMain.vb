@@ -90,11 +90,9 @@ Public Class frmMain
         Dim dadData As OleDbDataAdapter
 
         Dim oleConnection As OleDbConnection
-        Dim constr As String
         Dim dsTemp As New DataSet
-        constr = strCon
         Try
-            oleConnection = New OleDbConnection(constr)
+            oleConnection = New OleDbConnection(strCon)
             dadData = New OleDbDataAdapter(strSQL, oleConnection)
             dadData.Fill(dsTemp)
         Catch ex As Exception
@@ -119,7 +117,6 @@ Public Class frmMain
         Dim strMsgIDAry() As String
         Dim strLog As String = ""
         Control.CheckForIllegalCrossThreadCalls = False
-        Control.CheckForIllegalCrossThreadCalls = False
         Do
 
             Try
@@ -138,7 +135,6 @@ Public Class frmMain
                 If strMsgAry.Length <> 2 Then Continue Do
                 Dim strDateAry() As String = strMsgAry(0).Split(","c)
                 If strDateAry.Length <> 5 Then Continue Do
-                Dim bAryTemp() As Byte = System.Text.Encoding.Default.GetBytes(strDateAry(0))
 
                 Threading.Thread.Sleep(10)
                 Me.Invoke(New MethodInvoker(Sub()
@@ -203,9 +199,6 @@ Public Class frmMain
        
         m_objServer.Start()
 
-        Dim endPint As IPEndPoint
-
-
 
         Do While True
             Try
@@ -214,8 +207,6 @@ Public Class frmMain
                 thdRECClient = New Threading.Thread(AddressOf Me.ReceiveData)
                 m_TcpClients.Add(ClientSend)
                 m_TcpClientsThread.Add(thdRECClient)
-
-                endPint = CType(ClientSend.Client.RemoteEndPoint, IPEndPoint)
                 thdRECClient.Start(ClientSend)
                 Threading.Thread.Sleep(200)
             Catch ex As Exception
@@ -453,7 +444,7 @@ Public Class frmMain
                     m_MessageQueue.Add(strOrgMsg)
                 End SyncLock
 
-                Dim endPtmp As IPEndPoint = New IPEndPoint(IPAddress.Parse(ipEP.Address.ToString), 1001)
+                Dim endPtmp As IPEndPoint = New IPEndPoint(ipEP.Address, 1001)
 
                 m_objUDPServer.Send(bAryTemp, 3, endPtmp)
             Catch se As SocketException
